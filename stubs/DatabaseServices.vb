@@ -36,6 +36,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Structure TypedValue
         Public ReadOnly Property TypeCode As Short
         Public ReadOnly Property Value As Object
+        Public Sub New(typeCode As Integer)
+            Me.TypeCode = CShort(typeCode)
+        End Sub
         Public Sub New(typeCode As Integer, value As Object)
             Me.TypeCode = CShort(typeCode)
             Me.Value = value
@@ -117,6 +120,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Structure
 
+    <Serializable>
     Public Class ObjectIdCollection
         Inherits List(Of ObjectId)
     End Class
@@ -137,7 +141,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Implements IDisposable
         Friend Store As New DbStore
         Public ReadOnly Property TransactionManager As TransactionManager
-        Public Property Filename As String = ""
+        Private _filename As String = ""
+        Public Property Filename As String
+            Get
+                Return _filename
+            End Get
+            Friend Set(value As String)
+                _filename = value
+            End Set
+        End Property
 
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             Store.Owner = Me
@@ -208,7 +220,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim bf As New BinaryFormatter
                 bf.Serialize(fs, Store)
             End Using
-            Filename = IO.Path.GetFullPath(fileName)
+            _filename = IO.Path.GetFullPath(fileName)
         End Sub
 
         Public Sub ReadDwgFile(fileName As String, mode As FileShare, allowCPConversion As Boolean, password As String)
@@ -220,7 +232,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each o In Store.Objects
                 o.Register()
             Next
-            Filename = IO.Path.GetFullPath(fileName)
+            _filename = IO.Path.GetFullPath(fileName)
         End Sub
 
         Public Sub CloseInput(closeFile As Boolean)

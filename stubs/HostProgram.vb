@@ -45,8 +45,7 @@ Public Module HostProgram
                    (lisp IsNot Nothing AndAlso String.Equals("(" & lisp.GlobalName & ")", line, StringComparison.OrdinalIgnoreCase)) Then
                     Try
                         Dim target = If(m.IsStatic, Nothing, Activator.CreateInstance(t))
-                        Dim result = m.Invoke(target, If(lisp Is Nothing, Nothing, New Object() {Nothing}))
-                        If lisp IsNot Nothing Then editor.WriteMessage(vbLf & CStr(If(result, "nil")))
+                        m.Invoke(target, If(lisp Is Nothing, Nothing, New Object() {Nothing}))
                     Catch ex As TargetInvocationException
                         editor.WriteMessage(vbLf & "Error: " & ex.InnerException.Message)
                     End Try

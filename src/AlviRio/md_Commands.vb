@@ -3,8 +3,8 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Runtime
 Imports App.Spreadsheets
-Imports PELREDEX_AutoCAD
-Imports PELREDEX_AutoCAD.Commons1
+Imports JTBW_AutoCAD
+Imports JTBW_AutoCAD.Commons1
 Imports StringTables
 
 Namespace AlviRio
@@ -29,7 +29,7 @@ Namespace AlviRio
 
             'Requires Reference To License Assembly
             Dim remaining As Integer = 0
-            If StartUp_Class_1.PELREDEX_License.CheckLicenseOrTrial(False, remaining, False) = StringTable.GetString96() Then
+            If StartUp_Class_1.JTBW_License.CheckLicenseOrTrial(False, remaining, False) = StringTable.GetString96() Then
                 Return False
             End If
 
@@ -138,7 +138,7 @@ Namespace AlviRio
                 DataStore = New WorkbookCache
 
                 '#########INITIALIZE EXCEL
-                DataStore.DefaultDirectory(System.IO.Path.GetDirectoryName(ThisDocument().Name))
+                DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(ThisDocument().Name)
                 errorCount = 0
                 sucessCount = 0
                 Dim mTransaction As Transaction = NewTrans(Nothing)
@@ -206,7 +206,7 @@ Namespace AlviRio
             DataStore = New WorkbookCache
 
             '#########INITIALIZE EXCEL
-            DataStore.DefaultDirectory(System.IO.Path.GetDirectoryName(ThisDocument().Name))
+            DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(ThisDocument().Name)
             errorCount = 0
             sucessCount = 0
             Dim mTransaction As Transaction = NewTrans(Nothing)
@@ -326,7 +326,7 @@ Namespace AlviRio
                 DataStore = New WorkbookCache
 
                 '#########INITIALIZE EXCEL
-                DataStore.DefaultDirectory(System.IO.Path.GetDirectoryName(acDoc.Name))
+                DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(acDoc.Name)
                 errorCount = 0
                 sucessCount = 0
 
@@ -488,7 +488,7 @@ Namespace AlviRio
                 DataStore = New WorkbookCache
 
                 '#########INITIALIZE EXCEL
-                DataStore.DefaultDirectory(System.IO.Path.GetDirectoryName(acDoc.Name))
+                DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(acDoc.Name)
                 errorCount = 0
                 sucessCount = 0
 
@@ -606,7 +606,7 @@ Namespace AlviRio
                         mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
 
                         DataStore = New WorkbookCache
-                        DataStore.DefaultDirectory(System.IO.Path.GetDirectoryName(acDoc.Name))
+                        DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(acDoc.Name)
 
                         Using DataStore
                             Dim ssIds As ObjectId() = objSet.GetObjectIds()

@@ -23,18 +23,18 @@ Friend Class ExcelPathForm
         If My.Settings.defaultExcelFile = "" Then
             My.Settings.defaultExcelFile = Path.Combine(currentFileDirection, StringTable.GetString66())
         End If
-        If _link.FilePath = "" Then
+        If _link.Workbook = "" Then
             PathBox.Text = My.Settings.defaultExcelFile.Replace(StringTable.GetString65(), "")
             Me.Text = Me.Text.Replace(StringTable.GetString68(), StringTable.GetString67())
         Else
-            PathBox.Text = _link.FilePath
+            PathBox.Text = _link.Workbook
         End If
 
         ' PathBox must be filled first, because changing Checked raises CheckedChanged, which
         ' rewrites PathBox.
         RelativePathCheck.Checked = AlviRio.FilePathTool.PathIsRelative(PathBox.Text)
 
-        CellBox.Text = _link.Cell
+        CellBox.Text = _link.CellRef
         ' The saved default sheet is used only when the link has neither a sheet nor a cell. A
         ' link with a cell but no sheet keeps the sheet blank.
         If _link.SheetName <> "" Then
@@ -67,9 +67,9 @@ Friend Class ExcelPathForm
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles OkButton.Click
         'save to the link record
-        _link.FilePath = PathBox.Text
+        _link.Workbook = PathBox.Text
         _link.SheetName = SheetNameBox.Text
-        _link.Cell = CellBox.Text
+        _link.CellRef = CellBox.Text
 
         'save to the settings
         My.Settings.defaultSheet = SheetNameBox.Text
@@ -138,9 +138,9 @@ Friend Class ExcelPathForm
         Dim Formula As String = ""
 
         getcell.BaseFolder = _link.BaseFolder
-        getcell.FilePath = PathBox.Text
+        getcell.Workbook = PathBox.Text
         getcell.SheetName = SheetNameBox.Text
-        getcell.Cell = CellBox.Text
+        getcell.CellRef = CellBox.Text
 
 
         Dim rng As OfficeOpenXml.ExcelRange = Nothing

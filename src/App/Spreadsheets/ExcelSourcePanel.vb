@@ -23,20 +23,20 @@ Friend Class ExcelSourcePanel
 
 
     Public Sub SaveSettings(sender As Object, e As EventArgs)
-        Request.PathName = txFilePath.Text
-        Request.SheetNameORnumber = txSheetName.Text
+        Request.Workbook = txFilePath.Text
+        Request.SheetName = txSheetName.Text
     End Sub
 
 
     Private Sub FirstPublishEntryForEditing()
         Dim defaultPath As String = IO.Path.GetDirectoryName(Commons1.ThisFileName(Nothing))
         'Set the member form field 
-        If Request.TextString = StringTable.GetString14() Then Request.TextString = defaultPath
-        txFilePath.Text = Request.PathName
+        If Request.BaseFolder = StringTable.GetString14() Then Request.BaseFolder = defaultPath
+        txFilePath.Text = Request.Workbook
         ' Setting Checked can raise CheckedChanged, which rewrites txFilePath through the path
         ' conversion.
         chRelativePath.Checked = PathIsRelative(txFilePath.Text)
-        txSheetName.Text = Request.SheetNameORnumber
+        txSheetName.Text = Request.SheetName
         ' -----------------------------------------------------------------------------------
         UpdateDescriptionLabel()                ' A general procedure just to make the code tidy 
         ' -----------------------------------------------------------------------------------
@@ -80,7 +80,7 @@ Friend Class ExcelSourcePanel
     Private Sub DoTimer(sender As Object, e As EventArgs)
         'Make sure that UpdateDescriptionLabel runs on the form thread
         If InvokeRequired Then
-            Dim d As New MethodHandler(Sub()
+            Dim d As New MethodInvoker(Sub()
                                            UpdateDescriptionLabel()
                                        End Sub)
             Invoke(d)
@@ -107,10 +107,10 @@ Friend Class ExcelSourcePanel
         'Prepare some objects
         Dim TmpObj As New LinkRecord      'A Temp object for testing the data validity
         With TmpObj
-            .TextString = Request.TextString
-            .PathName = txFilePath.Text
-            .SheetNameORnumber = txSheetName.Text
-            .CellAddress = StringTable.GetString49()
+            .BaseFolder = Request.BaseFolder
+            .Workbook = txFilePath.Text
+            .SheetName = txSheetName.Text
+            .CellRef = StringTable.GetString49()
         End With
         'Hole dir für das Ermitteln der Werte das Excel Worksheet (ExcelRange)
         Dim TmpRng As ExcelRange = Nothing
@@ -118,14 +118,14 @@ Friend Class ExcelSourcePanel
         Try
             ' The check runs on a temporary copy, so Request stays unchanged until SaveSettings;
             ' any exception counts as not found.
-            TmpRng = md_Commands.DataStore.GetExcelRange(TmpObj, strUserInfo)
+            TmpRng = md_Commands.DataStore.GetRange(TmpObj, strUserInfo)
         Catch ex As Exception
         End Try
         'Das Ergebnis zuweisen ... erfolgreich oder Fehlermeldung
         If TmpRng IsNot Nothing Then
             lbDesc2.Text = StringTable.GetString14()
         Else                                            'Can't find the excel workbook and/or sheet
-            If TmpObj.SheetNameORnumber = StringTable.GetString14() Then strUserInfo = StringTable.GetString171()
+            If TmpObj.SheetName = StringTable.GetString14() Then strUserInfo = StringTable.GetString171()
             ' Whatever text strUserInfo holds after the lookup becomes the error shown.
             lbDesc2.Text = strUserInfo
         End If

@@ -18,7 +18,7 @@ Partial Class PageOrderDialog
             ct.Dock = DockStyle.Top
             ' Numbers count down as panels are added, so the top panel reads 1. With 3 records the
             ' panels get 3, 2, 1.
-            ct.GetRowNumberLabel.Text = records.Count - i
+            ct.lbRowNumber.Text = records.Count - i
             ct.BorderStyle = BorderStyle.FixedSingle
 
             If alternate Then

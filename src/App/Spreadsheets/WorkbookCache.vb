@@ -43,10 +43,10 @@ Namespace App.Spreadsheets
             End While
         End Function 'CreateUniqueFilePath
         Public Function OpenPackage(path As String) As ExcelPackage
-            ' Upper-casing makes the cache key case-insensitive, so differently cased paths share
-            ' one package.
-            path = path.ToUpper
-            If Not WBs.ContainsKey(path) Then
+            ' The upper-cased path is the cache key, so differently cased paths share one package;
+            ' the file is opened by its own path.
+            Dim key As String = path.ToUpper
+            If Not WBs.ContainsKey(key) Then
                 Dim fi As New FileInfo(path)
                 Dim fs As FileStream = Nothing
                 Try
@@ -68,9 +68,9 @@ Namespace App.Spreadsheets
                 ' a package is cached, later changes to the source file are not seen.
                 If fs Is Nothing Then Return Nothing
                 Dim Pk = New ExcelPackage(fs)
-                WBs.Add(path, Pk)
+                WBs.Add(key, Pk)
             End If
-            Return WBs(path)
+            Return WBs(key)
         End Function 'OpenPackage
 #Region "Workbooks"
         Public Function GetWorkbook(path As String) As ExcelWorkbook
@@ -89,7 +89,7 @@ Namespace App.Spreadsheets
 #Region "Ranges"
         Public Function ParseReference(address As String, Optional basePath As String = Nothing) As LinkRecord
             Dim ra As New LinkRecord
-            ra.SetBasePath(basePath)
+            ra.BaseFolder = basePath
             ' The reference must contain both separators. Otherwise s(1) throws
             ' IndexOutOfRangeException here or at the sheet split.
             Dim s() As String = address.Split({StringTable.GetString24}, StringSplitOptions.None)
@@ -102,8 +102,8 @@ Namespace App.Spreadsheets
             ra.Workbook = ra.Workbook.Trim("'"c)
             ra.SheetName = s(1)
             ra.SheetName = ra.SheetName.Trim("'"c)
-            ra.SetAddress(rangeAddress)
-            ' SetBasePath already received the caller's value, so this default only affects the
+            ra.CellRef = rangeAddress
+            ' BaseFolder already received the caller's value, so this default only affects the
             ' path combining below.
             If basePath Is Nothing Then basePath = Me.DefaultDirectory
 

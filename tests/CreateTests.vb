@@ -3,6 +3,7 @@ Imports AlviRio
 Imports App.Spreadsheets
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
+Imports StringTables
 
 ''' <summary>ExcelTextFieldCreateOrEdit and (l+InsertExcelTextField), run behind the licence check.</summary>
 Public Class CreateTests
@@ -92,9 +93,69 @@ Public Class CreateTests
         Next
 
         Assert.Equal(0, linked.Width)
-        Assert.EndsWith("','42'))%>" & StringTables.StringTable.GetString140(), linked.getMTextWithFieldCodes)
+        Assert.EndsWith("','42'))%>" & StringTable.GetString140(), linked.getMTextWithFieldCodes)
         Assert.DoesNotContain("Old", linked.getMTextWithFieldCodes)
         Assert.False(linked.IsErased)
         Assert.True(results(1).IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub PathFormPreviewsTheCellAndKeepsTheChoice()
+        Dim doc = NewDocument()
+        Dim book = WriteWorkbook(Path.Combine(Folder(doc), "book.xlsx"))
+        My.Settings.defaultExcelFile = ""
+        My.Settings.defaultSheet = "Sheet1"
+        My.Settings.defaultCell = "C4"
+        md_Commands.DataStore = New WorkbookCache
+        Dim seen As New List(Of String)
+        Dim form As New ExcelPathForm With {._link = New LinkRecord}
+        AnswerDialog(Of ExcelPathForm)(
+            Sub(f)
+                seen.AddRange({f._link.BaseFolder, f.PathBox.Text, f.SheetNameBox.Text, f.CellBox.Text, f.CellValueBox.Text})
+                f.PathBox.Text = book
+                f.CellBox.Text = "B3"
+            End Sub,
+            Sub(f)
+                seen.Add(f.CellValueBox.Text)
+                f.CellBox.Text = "C4"
+            End Sub,
+            Sub(f)
+                seen.AddRange({f.CellValueBox.Text, f.PreviewLabel.Text})
+                f.SheetNameBox.Text = "Nope"
+            End Sub,
+            Sub(f)
+                seen.Add(f.CellValueBox.Text)
+                f.SheetNameBox.Text = "Sheet1"
+                f.RelativePathCheck.Checked = True
+                seen.Add(f.PathBox.Text)
+                f.RelativePathCheck.Checked = False
+                seen.Add(f.PathBox.Text)
+                f.OkButton.PerformClick()
+            End Sub)
+        Assert.Equal(DialogResult.OK, form.ShowDialog())
+        md_Commands.DataStore.Dispose()
+
+        Assert.Equal({Folder(doc), Path.Combine(Folder(doc), StringTable.GetString66()), "Sheet1", "C4", StringTable.GetString33(), "42", "84"}, seen.Take(7))
+        Assert.EndsWith(StringTable.GetString81() & "B3*2", seen(7))
+        Assert.Equal({StringTable.GetString32(), "." & Path.DirectorySeparatorChar & "book.xlsx", book}, seen.Skip(8))
+        Assert.Equal({book, "Sheet1", "C4"}, {form._link.Workbook, form._link.SheetName, form._link.CellRef})
+        Assert.Equal({book, "Sheet1", "C4"}, {My.Settings.defaultExcelFile, My.Settings.defaultSheet, My.Settings.defaultCell})
+    End Sub
+
+    <Fact>
+    Public Sub WorkbookCacheFindsARelativeWorkbookOnceAndDeletesItsCopies()
+        Dim folder = Path.Combine(Path.GetTempPath, Path.GetRandomFileName)
+        Directory.CreateDirectory(folder)
+        Dim book = WriteWorkbook(Path.Combine(folder, "Book.xlsx"))
+        Dim copies As List(Of String)
+        Using cache As New WorkbookCache
+            Dim err As String = Nothing
+            Dim link As New LinkRecord With {.Workbook = "Book.xlsx", .SheetName = "Sheet1", .CellRef = "B3", .BaseFolder = folder}
+            Assert.Equal("42", cache.GetRange(link, err).Text)
+            Assert.Same(cache.OpenPackage(book), cache.OpenPackage(book.ToUpper))
+            copies = CType(GetType(WorkbookCache).GetField("TempFiles", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cache), List(Of String))
+            Assert.True(copies.Count = 1 AndAlso File.Exists(copies(0)))
+        End Using
+        Assert.False(File.Exists(copies(0)))
     End Sub
 End Class

@@ -46,7 +46,7 @@ Friend Module TestDrawing
 
     ''' <summary>Each tick of a timer runs the next step on the open dialog of type T.</summary>
     Sub AnswerDialog(Of T As Form)(ParamArray steps As Action(Of T)())
-        Dim timer As New Timer With {.Interval = 300}
+        Dim timer As New Timer With {.Interval = 500}
         Dim index = 0
         AddHandler timer.Tick, Sub()
                                    Dim dialog = System.Windows.Forms.Application.OpenForms.OfType(Of T).FirstOrDefault

@@ -1471,11 +1471,9 @@ Namespace AlviRio
                     End If
 
                 Else
-                    ' Reached when nothing was evaluated, and the rebuilt code is written back as
-                    ' plain text. Unlike the MText and attribute overloads, this path still
-                    ' returns True. So every DBText with fields counts as changed in RunDatabase.
-                    oDbt.UpgradeOpen()
-                    oDbt.TextString = fieldcode
+                    ' Reached when nothing was evaluated: as in the MText and attribute overloads,
+                    ' the text is left as it is and does not count as changed.
+                    Return False
                 End If
 
                 Return True

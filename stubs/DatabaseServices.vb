@@ -46,10 +46,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public Class ResultBuffer
-        Inherits List(Of TypedValue)
-        Public Sub New(ParamArray values As TypedValue())
-            AddRange(values)
-        End Sub
     End Class
 
     <Serializable>
@@ -93,11 +89,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Obj?.Database
             End Get
         End Property
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return Obj.Handle
-            End Get
-        End Property
         Public ReadOnly Property ObjectClass As RXClass
             Get
                 Return New RXClass(Obj.DxfName)
@@ -114,9 +105,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Overrides Function GetHashCode() As Integer
             Return If(Obj Is Nothing, 0, Obj.GetHashCode)
-        End Function
-        Public Overrides Function ToString() As String
-            Return "(" & If(Obj Is Nothing, 0, Obj.Number) & ")"
         End Function
     End Structure
 
@@ -162,7 +150,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each name In {BlockTableRecord.ModelSpace, BlockTableRecord.PaperSpace}
                 Dim btr As New BlockTableRecord With {.Name = name}
                 CType(Store.BlockTableId.Obj, BlockTable).Add(btr)
-                Dim lay As New Layout With {.LayoutName = If(name = BlockTableRecord.ModelSpace, "Model", "Layout1"), .BlockTableRecordId = btr.ObjectId}
+                Dim lay As New Layout With {.LayoutName = If(name = BlockTableRecord.ModelSpace, "Model", "Layout1")}
                 btr.LayoutId = layouts.SetAt(lay.LayoutName, lay)
             Next
             Store.ModelSpaceId = CType(Store.BlockTableId.Obj, BlockTable)(BlockTableRecord.ModelSpace)
@@ -327,7 +315,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public MustInherit Class DBObject
         Friend Shared ReadOnly Registry As New Dictionary(Of Long, DBObject)
         Private Shared _lastNumber As Long
-        <NonSerialized> Friend Number As Long
         Friend Store As DbStore
         Friend HandleValue As Long
         Friend Reactors As New ObjectIdCollection
@@ -335,8 +322,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend Sub Register()
             _lastNumber += 1
-            Number = _lastNumber
-            Registry(Number) = Me
+            Registry(_lastNumber) = Me
         End Sub
 
         Friend Overridable ReadOnly Property DxfName As String
@@ -588,7 +574,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Layout
         Inherits DBObject
         Public Property LayoutName As String
-        Public Property BlockTableRecordId As ObjectId
     End Class
 
     <Serializable>
@@ -630,7 +615,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     <Serializable>
     Public Class AttributeReference
         Inherits DBText
-        Public Property Tag As String = ""
         Public Property IsMTextAttribute As Boolean
         Friend Overrides ReadOnly Property DxfName As String
             Get

@@ -428,16 +428,19 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits DBObject
         Private ReadOnly _entries As New List(Of DBDictionaryEntry)
 
+        Private Function IndexOf(key As String) As Integer
+            Return _entries.FindIndex(Function(e) String.Equals(e.Key, key, StringComparison.OrdinalIgnoreCase))
+        End Function
         Public Function Contains(key As String) As Boolean
-            Return _entries.Exists(Function(e) String.Equals(e.Key, key, StringComparison.OrdinalIgnoreCase))
+            Return IndexOf(key) >= 0
         End Function
         Public Function GetAt(key As String) As ObjectId
             If Not Contains(key) Then Throw New Runtime.Exception("eKeyNotFound")
-            Return _entries.Find(Function(e) String.Equals(e.Key, key, StringComparison.OrdinalIgnoreCase)).Value
+            Return _entries(IndexOf(key)).Value
         End Function
         Public Function SetAt(key As String, value As DBObject) As ObjectId
             If value.Database Is Nothing Then Database.AddObject(value, ObjectId)
-            _entries.RemoveAll(Function(e) String.Equals(e.Key, key, StringComparison.OrdinalIgnoreCase))
+            If Contains(key) Then _entries.RemoveAt(IndexOf(key))
             _entries.Add(New DBDictionaryEntry(key, value.ObjectId))
             Return value.ObjectId
         End Function

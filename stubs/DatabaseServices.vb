@@ -192,6 +192,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             o.OwnerId = owner
             Store.Objects.Add(o)
             o.Register()
+            ' A new object stays open for write until the transaction it joins ends.
+            If TransactionManager.TopTransaction Is Nothing Then o.WriteOpen = False Else TransactionManager.TopTransaction.Opened.Add(o)
             Return o.ObjectId
         End Function
 
@@ -289,6 +291,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Transaction
         Implements IDisposable
         Private ReadOnly _manager As TransactionManager
+        ''' <summary>What this transaction opened for write; it is closed when the transaction ends.</summary>
+        Friend ReadOnly Opened As New List(Of DBObject)
         Public ReadOnly Property IsDisposed As Boolean
         Friend Sub New(manager As TransactionManager)
             _manager = manager
@@ -297,6 +301,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If IsDisposed Then Throw New Runtime.Exception("eNoActiveTransactions")
             If id.IsNull Then Throw New Runtime.Exception("eNullObjectId")
             If id.IsErased Then Throw New Runtime.Exception("eWasErased")
+            If mode = OpenMode.ForWrite AndAlso Not id.Obj.WriteOpen Then
+                id.Obj.WriteOpen = True
+                Opened.Add(id.Obj)
+            End If
             Return id.Obj
         End Function
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
@@ -308,6 +316,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub Dispose() Implements IDisposable.Dispose
             _IsDisposed = True
             _manager.Open.Remove(Me)
+            For Each o In Opened
+                o.WriteOpen = False
+            Next
         End Sub
     End Class
 
@@ -319,6 +330,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend HandleValue As Long
         Friend Reactors As New ObjectIdCollection
         Friend FieldObj As Field
+        <NonSerialized> Friend WriteOpen As Boolean = True
 
         Friend Sub Register()
             _lastNumber += 1
@@ -353,11 +365,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Public ReadOnly Property IsErased As Boolean
 
+        Public ReadOnly Property IsWriteEnabled As Boolean
+            Get
+                Return WriteOpen
+            End Get
+        End Property
         Public Sub UpgradeOpen()
+            If WriteOpen Then Throw New Runtime.Exception("eWasOpenForWrite")
+            WriteOpen = True
+            Database?.TransactionManager.TopTransaction?.Opened.Add(Me)
         End Sub
 
         ''' <summary>Marks the object erased and takes it out of its owner's list.</summary>
         Public Sub [Erase]()
+            If Not WriteOpen Then Throw New Runtime.Exception("eNotOpenForWrite")
             _IsErased = True
             If Not OwnerId.IsNull Then OwnerId.Obj.RemoveEntry(ObjectId)
         End Sub
@@ -624,11 +645,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return "ATTRIB"
             End Get
         End Property
-        ''' <summary>A copy of the text as an MText that is not in the database.</summary>
-        Public ReadOnly Property MTextAttribute As MText
+        ''' <summary>A copy of the text as an MText that is not in the database; setting it takes its text back.</summary>
+        Public Property MTextAttribute As MText
             Get
                 Return New MText With {.Contents = TextString}
             End Get
+            Set(value As MText)
+                TextString = value.Contents
+            End Set
         End Property
     End Class
 
@@ -785,6 +809,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Shared Function GetDictionaryKey(underlayDefinitionType As Type) As String
             Return "ACAD_" & underlayDefinitionType.Name.Replace("Definition", "").ToUpperInvariant & "DEFINITIONS"
         End Function
+        Public Property ItemName As String = ""
         Public Sub Load(password As String)
             LoadFile(SourceFileName)
         End Sub

@@ -109,7 +109,7 @@ Public Class AllXPathsTests
         Dim db As New Database(True, True)
         Dim tr = db.TransactionManager.StartTransaction
         Dim pic As New RasterImageDef With {.SourceFileName = file}, pdfDef As New PdfDefinition With {.SourceFileName = file}
-        Dim dgn As UnderlayDefinition = New DgnDefinition With {.SourceFileName = file}, old = dgn
+        Dim dgn As UnderlayDefinition = New DgnDefinition With {.SourceFileName = file, .ItemName = "Sheet 2"}, old = dgn
         Dict(tr, db, "ACAD_IMAGE_DICT").SetAt("pic", pic)
         Dict(tr, db, PdfKey).SetAt("p", pdfDef)
         Dict(tr, db, UnderlayDefinition.GetDictionaryKey(GetType(DgnDefinition))).SetAt("d", dgn)
@@ -125,7 +125,7 @@ Public Class AllXPathsTests
         Dim entry = Assert.Single(AllXPaths.AllUnderLays(db))
         Assert.Equal("e", CStr(entry.Key.Key))
         Assert.Same(dgn, entry.Value)
-        Assert.Equal(file, Assert.IsType(Of DgnDefinition)(dgn).SourceFileName)
+        Assert.Equal({file, "Sheet 2"}, {Assert.IsType(Of DgnDefinition)(dgn).SourceFileName, dgn.ItemName})
     End Sub
 
     <Fact>
@@ -133,11 +133,14 @@ Public Class AllXPathsTests
         Dim db As New Database(True, True)
         Dim tr = db.TransactionManager.StartTransaction
         Dim ms = Space(tr, db)
-        Dim pic As New RasterImageDef, oldPic = pic, pdfDef As UnderlayDefinition = New PdfDefinition, oldPdf = pdfDef
-        Dict(tr, db, "ACAD_IMAGE_DICT").SetAt("pic", pic)
-        Dict(tr, db, PdfKey).SetAt("p", pdfDef)
-        Dim images = {Image(ms, pic), Image(ms, pic)}
-        Dim refs = {Pdf(ms, pdfDef), Pdf(ms, pdfDef)}
+        Dim oldPic As New RasterImageDef, oldPdf As New PdfDefinition
+        Dict(tr, db, "ACAD_IMAGE_DICT").SetAt("pic", oldPic)
+        Dict(tr, db, PdfKey).SetAt("p", oldPdf)
+        Dim images = {Image(ms, oldPic), Image(ms, oldPic)}
+        Dim refs = {Pdf(ms, oldPdf), Pdf(ms, oldPdf)}
+        tr.Commit()
+        tr = db.TransactionManager.StartTransaction ' the listed definitions are open for read
+        Dim pic = AllXPaths.AllRasterImageDefs(db).Values.Single, pdfDef = AllXPaths.AllUnderLays(db).Values.Single
         AllXPaths.RenameTo("pic2", pic)
         AllXPaths.RenameTo("p2", pdfDef)
         Assert.True(oldPic.IsErased AndAlso oldPdf.IsErased)

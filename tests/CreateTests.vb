@@ -37,6 +37,9 @@ Public Class CreateTests
         Dim mt = Append(doc.Database, New MText With {.Contents = "Hello"})
         Dim dbt = Append(doc.Database, New DBText With {.TextString = "Old"})
         Dim kept = Append(doc.Database, New DBText With {.TextString = "Kept"})
+        Dim two = Append(doc.Database, New DBText With {.TextString = "Two"})
+        Dim cellCall = Function(cell As String) StringTable.GetString135() & StringTable.GetString138() & cell & StringTable.GetString140()
+        two.SetField(New Field(cellCall("a") & " " & cellCall("b")))
         Dim blockId As ObjectId
         Using tr = doc.Database.TransactionManager.StartTransaction
             blockId = CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(New BlockTableRecord With {.Name = "TAG"})
@@ -45,8 +48,8 @@ Public Class CreateTests
         Dim br = Append(doc.Database, New BlockReference(New Point3d(0, 0, 0), blockId))
         Dim att As New AttributeReference With {.TextString = "Tag"}
         br.AttributeCollection.AppendAttribute(att)
-        Answer(mt.Handle.ToString, dbt.Handle.ToString, br.Handle.ToString, att.Handle.ToString, kept.Handle.ToString)
-        AnswerDialog(Of ExcelPathForm)(Sub(f) PickCell(f, book), Sub(f) PickCell(f, book), Sub(f) PickCell(f, book), AddressOf Cancel)
+        Answer(mt.Handle.ToString, dbt.Handle.ToString, br.Handle.ToString, att.Handle.ToString, two.Handle.ToString, kept.Handle.ToString)
+        AnswerDialog(Of ExcelPathForm)(Sub(f) PickCell(f, book), Sub(f) PickCell(f, book), Sub(f) PickCell(f, book), Sub(f) PickCell(f, book), AddressOf Cancel)
 
         Dim results As New List(Of Boolean)
         Using tr = StartCommand(doc)
@@ -59,11 +62,14 @@ Public Class CreateTests
         End Using
         md_Commands.DataStore.Dispose()
 
-        Assert.Equal({True, True, True, False}, results)
+        Assert.Equal({True, True, True, True, False}, results)
         Assert.StartsWith("Hello", mt.getMTextWithFieldCodes)
         For Each code In {mt.getMTextWithFieldCodes, dbt.getTextWithFieldCodes, att.getTextWithFieldCodes}
             Assert.Contains("','42'))%>", code)
         Next
+        ' Only the call whose link was picked takes the new value; the other keeps its own cell.
+        Assert.Contains("','42'))%>" & StringTable.GetString140() & " ", two.getTextWithFieldCodes)
+        Assert.EndsWith("b" & StringTable.GetString140(), two.getTextWithFieldCodes)
         Assert.False(kept.HasFields)
         Assert.Equal("Kept", kept.TextString)
     End Sub

@@ -341,15 +341,17 @@ Public Class AllXPaths
     End Function
 
     ''' <summary>
-    ''' Unloads and then erases the definition. References to it are left as they are, so callers
-    ''' repoint them first, as RenameTo does.
+    ''' Unloads and then erases the definition, opened for write if it was read. References to it
+    ''' are left as they are, so callers repoint them first, as RenameTo does.
     ''' </summary>
     Public Shared Sub Detach(ByVal raster As RasterImageDef, ByVal dictItem As DictionaryEntry)
+        If Not raster.IsWriteEnabled Then raster.UpgradeOpen()
         raster.Unload(True)
         raster.Erase()
     End Sub
 
     Public Shared Sub Detach(ByVal UnderlayDef As UnderlayDefinition, ByVal dictItem As DictionaryEntry)
+        If Not UnderlayDef.IsWriteEnabled Then UnderlayDef.UpgradeOpen()
         UnderlayDef.Unload()
         UnderlayDef.Erase()
     End Sub
@@ -384,6 +386,7 @@ Public Class AllXPaths
         dictId = CType(trans.GetObject(underlay.Database.NamedObjectsDictionaryId, OpenMode.ForRead), DBDictionary).GetAt(key)
         dict = CType(trans.GetObject(dictId, OpenMode.ForWrite), DBDictionary)
         newDef.SourceFileName = underlay.SourceFileName
+        newDef.ItemName = underlay.ItemName
         Try
             ' A failed load is ignored, so a definition whose file cannot be found is still
             ' renamed.

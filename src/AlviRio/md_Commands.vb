@@ -246,7 +246,7 @@ Namespace AlviRio
                                 If CreateAndEdit(mTxBw, True) Then
                                     ThisEditor.Regen()
                                 Else
-                                    mTxBw.UpgradeOpen()
+                                    If Not mTxBw.IsWriteEnabled Then mTxBw.UpgradeOpen()
                                     mTxBw.Erase()
                                 End If
 
@@ -382,8 +382,10 @@ Namespace AlviRio
                                         idcolReloadXrefs.Add(xRefBtr.Id)
 
                                     ElseIf myDocumentLock IsNot Nothing Then
+                                        XrefDrawing.Transaction.Dispose()
                                         myDocumentLock.Dispose()
                                     Else
+                                        XrefDrawing.Transaction.Dispose()
                                         db.CloseInput(True)
                                         db.Dispose()
                                     End If
@@ -431,6 +433,17 @@ Namespace AlviRio
 
                                 End If
 
+                            Else
+                                ' Nothing is written: the xrefs kept open are released unchanged.
+                                For Counter As Integer = 0 To mListXrefDocumentInUse.Count - 1
+                                    mListXrefDocumentInUse(Counter).Transaction.Dispose()
+                                    If mListDocLocks(Counter) IsNot Nothing Then
+                                        mListDocLocks(Counter).Dispose()
+                                    Else
+                                        mListXrefDocumentInUse(Counter).Database.CloseInput(True)
+                                        mListXrefDocumentInUse(Counter).Database.Dispose()
+                                    End If
+                                Next
                             End If 'ApplyFieldUpdates(myListTextField)
 
                             ' Committed even when ApplyFieldUpdates returned False.
@@ -523,20 +536,29 @@ Namespace AlviRio
                                         myDocumentLock = doc.LockDocument
                                     End If
                                     ' Each xref runs in its own transaction inside RunDatabase,
-                                    ' committed before the file is saved.
-                                    If RunDatabase(db, False) Then
-                                        If doc IsNot Nothing Then
-                                            If myDocumentLock IsNot Nothing Then
-                                                myDocumentLock.Dispose()
+                                    ' committed before the file is saved. The lock and a database
+                                    ' opened here are released, changed or not.
+                                    Try
+                                        If RunDatabase(db, False) Then
+                                            If doc IsNot Nothing Then
+                                                If myDocumentLock IsNot Nothing Then
+                                                    myDocumentLock.Dispose()
+                                                    myDocumentLock = Nothing
+                                                End If
+                                                '1/16/2024 - DO NOT RISK NOT SAVING... MAY CLOSE DWG!
+                                                CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString109(), CallType.Get, System.IO.Path.GetFileName(db.Filename)), StringTable.GetString110(), CallType.Method)
+                                            Else
+                                                db.SaveAs(db.Filename, db.OriginalFileSavedByVersion)
                                             End If
-                                            '1/16/2024 - DO NOT RISK NOT SAVING... MAY CLOSE DWG!
-                                            CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString109(), CallType.Get, System.IO.Path.GetFileName(db.Filename)), StringTable.GetString110(), CallType.Method)
-                                        Else
-                                            db.SaveAs(db.Filename, db.OriginalFileSavedByVersion)
+                                        End If
+                                    Finally
+                                        If myDocumentLock IsNot Nothing Then
+                                            myDocumentLock.Dispose()
+                                        ElseIf doc Is Nothing Then
                                             db.CloseInput(True)
                                             db.Dispose()
                                         End If
-                                    End If
+                                    End Try
 
                                     ' Every xref is reloaded, changed or not.
                                     idcolReloadXrefs.Add(xRefBtr.Id)
@@ -962,10 +984,9 @@ Namespace AlviRio
 
                         ' Cycle the attributes
                         Dim oHaveSuccess As Boolean = False
-                        ' An exception here ends the loop for the rest of this block's attributes.
-                        ' It is neither reported nor counted.
-                        Try
-                            For Each objID As ObjectId In oBR.AttributeCollection
+                        ' An exception here skips only this attribute and is counted.
+                        For Each objID As ObjectId In oBR.AttributeCollection
+                            Try
 
                                 Dim oAR = CType(oTran.GetObject(objID, OpenMode.ForRead), AttributeReference)
 
@@ -976,9 +997,10 @@ Namespace AlviRio
                                     oHaveSuccess = True
 
                                 End If
-                            Next
-                        Catch ex As System.Exception
-                        End Try
+                            Catch ex As System.Exception
+                                errorCount += 1
+                            End Try
+                        Next
 
                         If oHaveSuccess Then
                             Return True
@@ -1053,8 +1075,10 @@ Namespace AlviRio
 
                     ' In Visual Basic a Nothing string compares equal to "". So an omitted
                     ' NewValue and an empty one both fall through to the spreadsheet lookup.
+                    ' NewValue belongs to the first call only; later calls read their own cell.
                     If NewValue <> "" Then
                         newtext = NewValue
+                        NewValue = Nothing
                     Else
                         Select Case chflag
                             Case StringTable.GetString135()
@@ -1512,7 +1536,7 @@ Namespace AlviRio
                     If oMtext.HasFields = False Then
 
                         'The field itself and the field link are updated fine!
-                        oMtext.UpgradeOpen()
+                        If Not oMtext.IsWriteEnabled Then oMtext.UpgradeOpen()
                         oMtext.SetField(field)
 
                         'Add The New Field
@@ -1575,11 +1599,13 @@ Namespace AlviRio
                                 End Try
 
                                 ' A multiline attribute also holds its text in an MText object,
-                                ' which receives the same field.
+                                ' a copy that receives its own field with the same code and is
+                                ' written back.
                                 If oAtr.IsMTextAttribute = True Then
                                     'Attribute which contains an MText
                                     Dim m As MText = oAtr.MTextAttribute
-                                    m.SetField(field)
+                                    m.SetField(New Field(fieldcode))
+                                    oAtr.MTextAttribute = m
 
                                 End If
                             End If

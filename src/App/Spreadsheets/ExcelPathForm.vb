@@ -82,8 +82,10 @@ Friend Class ExcelPathForm
     Private Sub OpenExcelFile(sender As Object, e As EventArgs) Handles OpenFolderButton.Click
         If PathBox.Text.Trim <> "" Then
             Try
-                If IO.Directory.Exists(IO.Path.GetDirectoryName(PathBox.Text)) Then
-                    Process.Start(New ProcessStartInfo With {.FileName = "explorer", .Arguments = "/select," & PathBox.Text & """"})
+                ' A relative path is resolved against the link's folder, as the preview does.
+                Dim fullPath As String = AlviRio.FilePathTool.FixPath2Abs(PathBox.Text, _link.BaseFolder)
+                If IO.Directory.Exists(IO.Path.GetDirectoryName(fullPath)) Then
+                    Process.Start(New ProcessStartInfo With {.FileName = "explorer", .Arguments = "/select,""" & fullPath & """"})
                 End If
             Catch ex As Exception
                 AlviRio.md_Commands.MessageboxShow(StringTable.GetString72() & ex.Message)
@@ -166,6 +168,7 @@ Friend Class ExcelPathForm
         End If
 
         PreviewLabel.Text = StringTable.GetString75()
+        Tips.SetToolTip(PreviewLabel, "")
 
 
         CellValueBox.Text = result

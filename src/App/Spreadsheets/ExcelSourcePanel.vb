@@ -117,9 +117,10 @@ Friend Class ExcelSourcePanel
         Dim strUserInfo As String = StringTable.GetString14()
         Try
             ' The check runs on a temporary copy, so Request stays unchanged until SaveSettings;
-            ' any exception counts as not found.
+            ' any exception counts as not found, with its message shown.
             TmpRng = md_Commands.DataStore.GetRange(TmpObj, strUserInfo)
         Catch ex As Exception
+            strUserInfo = ex.Message
         End Try
         'Das Ergebnis zuweisen ... erfolgreich oder Fehlermeldung
         If TmpRng IsNot Nothing Then

@@ -54,13 +54,13 @@ Namespace App.Spreadsheets
                         ' Reading a copy leaves the source file free for other programs to keep
                         ' open or save.
                         Dim tempFi As String = IO.Path.GetTempFileName
+                        TempFiles.Add(tempFi)
                         File.Copy(path, tempFi, True)
                         fi = New FileInfo(tempFi)
                         ' The stream stays open for the life of the package, which reads from it.
                         ' It and the temp file are recorded so Dispose can release them.
                         fs = fi.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         Streams.Add(fs)
-                        TempFiles.Add(tempFi)
                     End If
                 Catch
                 End Try
@@ -107,8 +107,8 @@ Namespace App.Spreadsheets
             ' path combining below.
             If basePath Is Nothing Then basePath = Me.DefaultDirectory
 
-            If Not ra.Workbook.ToLower.EndsWith(StringTable.GetString27) OrElse
-               Not ra.Workbook.ToLower.EndsWith(StringTable.GetString28) OrElse
+            If Not ra.Workbook.ToLower.EndsWith(StringTable.GetString27) AndAlso
+               Not ra.Workbook.ToLower.EndsWith(StringTable.GetString28) AndAlso
                Not ra.Workbook.ToLower.EndsWith(StringTable.GetString29) Then
                 ' Extensions are tried in this order, and the first one with an existing file is
                 ' appended. A name without a directory is checked against the current working
@@ -242,10 +242,11 @@ Namespace App.Spreadsheets
         Public Shared Function ToColumnLetters(col As Integer) As String
             'assume 1 based
             col = col - 1
-            Dim hund As Integer = col \ (26 * 26)
+            Dim hund As Integer = (col \ 26 - 1) \ 26
             col = col - hund * 26 * 26
             Dim ten As Integer = col \ 26
             Dim one As Char = Chr(col - ten * 26 + 65)
+            If hund > 0 Then Return Chr(hund + 64) & Chr(ten + 64) & one
             If ten > 0 Then
                 Return Chr(ten + 64) & one
             Else

@@ -1,14 +1,14 @@
 Imports System.Reflection
 
 Namespace App.Spreadsheets
-    Friend Class B
+    Friend Class AssemblyResolver
         ''' <summary>
         ''' An assembly the runtime cannot find is loaded from the folder of exe_assembly (this
         ''' plug-in's when Nothing), then from each of LoadSharedDlls.ExtraFolders.
         ''' </summary>
-        Shared Sub A(ByVal domain As System.AppDomain, ByVal exe_assembly As System.Reflection.Assembly)
+        Shared Sub Hook(ByVal domain As System.AppDomain, ByVal exe_assembly As System.Reflection.Assembly)
             If domain Is Nothing Then domain = AppDomain.CurrentDomain
-            If exe_assembly Is Nothing Then exe_assembly = GetType(B).Assembly
+            If exe_assembly Is Nothing Then exe_assembly = GetType(AssemblyResolver).Assembly
             Dim exeFolder As String = If(exe_assembly.Location = "", "", IO.Path.GetDirectoryName(exe_assembly.Location))
             AddHandler domain.AssemblyResolve,
                 Function(sender As Object, e As ResolveEventArgs) As Assembly

@@ -15,7 +15,7 @@ Namespace AlviRio
         Private Shared sheetname As String
         Private Shared errorCount As Integer
         Private Shared sucessCount As Integer
-        Private Shared mDrawingFilename As String
+        Private Shared mDrawingFolder As String
 
         Const const_field__Start = "%<\AcDiesel "
         Const const_field__expr_start = "%<\AcExpr "
@@ -146,8 +146,7 @@ Namespace AlviRio
                 mTran = mTransaction
 
                 'Set File Path for Reading or Updating from Excel
-                mDrawingFilename = ThisFileName(oDrawing.Database)
-                mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
+                mDrawingFolder = System.IO.Path.GetDirectoryName(ThisFileName(oDrawing.Database))
 
                 Using DataStore
                     Using mTransaction
@@ -214,8 +213,7 @@ Namespace AlviRio
             mTran = mTransaction
 
             'Set File Path for Reading or Updating from Excel
-            mDrawingFilename = ThisFileName(oDrawing.Database)
-            mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
+            mDrawingFolder = System.IO.Path.GetDirectoryName(ThisFileName(oDrawing.Database))
 
             Using DataStore
                 Using mTransaction
@@ -352,7 +350,6 @@ Namespace AlviRio
                                 Dim XrefList As List(Of BlockTableRecord) = AllXPaths.AllXrefs(acDoc.Database, False)
                                 Dim myDocumentLock As DocumentLock
                                 For Each xRefBtr In XrefList
-                                    Dim PathName As String = xRefBtr.PathName
                                     Dim db As Database
                                     Dim doc As Document
                                     myDocumentLock = Nothing
@@ -467,7 +464,7 @@ Namespace AlviRio
         '//////////////////////////////////////////////////////////////////////////////////////////////////////////////
         'CURRENT DRAWING:
         <CommandMethod("JTBWPLUGINS", "ExcelTextFieldUpdAll", CommandFlags.Session)>
-        Public Shared Sub cmdUpd1()
+        Public Shared Sub cmdUpdAll()
             If LicenseCheck() = False Then
 
                 Dim acDoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
@@ -526,7 +523,6 @@ Namespace AlviRio
                                 Dim idcolReloadXrefs As New ObjectIdCollection
                                 Dim myDocumentLock As DocumentLock
                                 For Each xRefBtr In XrefList
-                                    Dim PathName As String = xRefBtr.PathName
                                     Dim db As Database
                                     Dim doc As Document
                                     myDocumentLock = Nothing
@@ -594,7 +590,7 @@ Namespace AlviRio
         '//////////////////////////////////////////////////////////////////////////////////////////////////////////////
         'UPDATE ALL THAT ARE SELECTED ---------------------------------------
         <CommandMethod("JTBWPLUGINS", "ExcelTextFieldUpd", CommandFlags.Modal)>
-        Public Shared Sub cmdUpd2()
+        Public Shared Sub cmdUpd()
 
             If LicenseCheck() = False Then
 
@@ -624,8 +620,7 @@ Namespace AlviRio
                     Using tr
                         mTran = tr
                         'Set File Path for Reading or Updating from Excel
-                        mDrawingFilename = ThisFileName(acDoc.Database)
-                        mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
+                        mDrawingFolder = System.IO.Path.GetDirectoryName(ThisFileName(acDoc.Database))
 
                         DataStore = New WorkbookCache
                         DataStore.DefaultDirectory = System.IO.Path.GetDirectoryName(acDoc.Name)
@@ -666,7 +661,7 @@ Namespace AlviRio
                 Return 1
             End If
 
-            Return -CInt(String.Compare(a, b))
+            Return -String.Compare(a, b)
         End Function
 
         ''' <summary>
@@ -689,8 +684,7 @@ Namespace AlviRio
             Dim oTr As Transaction = oDrawing.Transaction
             Dim oListText As New List(Of KeyValuePair(Of ObjectId, LinkRecord))
 
-            mDrawingFilename = ThisFileName(oDB)
-            mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
+            mDrawingFolder = System.IO.Path.GetDirectoryName(ThisFileName(oDB))
 
             Dim btTable As BlockTable = CType(oTr.GetObject(oDB.BlockTableId, OpenMode.ForRead), BlockTable)
 
@@ -874,8 +868,7 @@ Namespace AlviRio
         ''' </summary>
         ''' Return value is True if any change was made
         Public Shared Function RunDatabase(data As Database, Optional ModelSpaceOnly As Boolean = False) As Boolean
-            mDrawingFilename = ThisFileName(data)
-            mDrawingFilename = System.IO.Path.GetDirectoryName(mDrawingFilename)
+            mDrawingFolder = System.IO.Path.GetDirectoryName(ThisFileName(data))
 
             Dim oTrans As Transaction = data.TransactionManager.StartTransaction
             Dim oCommon As New AcadDrawing(data, oTrans)
@@ -947,10 +940,7 @@ Namespace AlviRio
 
             Dim fieldcode As String = ""
             Dim oEnt As Entity = Nothing
-            Dim UseKnownLink As Boolean = False
-            If KnownLink.HasValue Then
-                UseKnownLink = True
-            End If
+            Dim UseKnownLink As Boolean = KnownLink.HasValue
             Try
                 ' The typed overloads open and register fields through mTran, so it is pointed at
                 ' oTran before any of them runs.
@@ -1027,7 +1017,6 @@ Namespace AlviRio
         ''' count that in errorCount. A successful one adds to sucessCount.
         ''' </summary>
         Public Shared Function UpdateFieldCode(ByRef fieldcode As String, ByRef field As Field, Optional EvalAlready As Boolean = False) As Field
-            Dim oRet As Field = Nothing
             If EvalAlready = True OrElse PrepareFieldCodeAndGetChanged(fieldcode, Nothing) = True Then
                 If field Is Nothing Then
                     field = New Field(fieldcode)
@@ -1043,7 +1032,7 @@ Namespace AlviRio
                 End If
             End If
 
-            Return oRet
+            Return Nothing
         End Function
 
         ''' <summary>
@@ -1054,7 +1043,7 @@ Namespace AlviRio
         ''' </summary>
         Private Shared Function PrepareFieldCodeAndGetChanged(ByRef fieldcode As String, Optional NewValue As String = Nothing) As Boolean
             Dim eval As Boolean
-            Dim tf_list As New List(Of String)
+            Dim tf_list As List(Of String)
             Dim chflag As String = ""
 
             ' chflag comes back as the call prefix, not the body. The Select below matches on it.
@@ -1084,10 +1073,10 @@ Namespace AlviRio
                             Case StringTable.GetString135()
                                 'Get Excel Reference For Radial
                                 newtext = ExcelCode_Run(remainder, Nothing)
-                            Case New String("@"c, 1)
+                            Case "@"
                                 'Get Excel Reference For Linear
                                 newtext = ExcelCode_Calc(remainder)
-                            Case New String("$"c, 1)
+                            Case "$"
                                 'GET HARDCODE REFERENCE TOO... need to build these in the touch screen tool
                                 newtext = ExcelCode_HardCode(remainder)
                         End Select
@@ -1116,19 +1105,19 @@ Namespace AlviRio
 
         ''' <summary>
         ''' Splits listitem around each embedded spreadsheet call. The result repeats a pattern: the
-        ''' literal text before the call, the prefix (also handed back through fieldcode), the call
+        ''' literal text before the call, the prefix (also handed back through prefix), the call
         ''' body tagged with GetString134, then the end marker. The last item is whatever follows
         ''' the final call. Returns Nothing when neither form of the call marker occurs, which
         ''' callers read as no spreadsheet field.
         ''' </summary>
-        Private Shared Function ExcelField(ByRef fieldcode As String, ByVal listitem As String) As List(Of String)
-            fieldcode = StringTable.GetString135()
+        Private Shared Function ExcelField(ByRef prefix As String, ByVal listitem As String) As List(Of String)
+            prefix = StringTable.GetString135()
             Dim excelfieldcode As String = StringTable.GetString138()
-            Dim index As Integer = listitem.IndexOf(fieldcode & excelfieldcode)
+            Dim index As Integer = listitem.IndexOf(prefix & excelfieldcode)
 
             If index < 0 Then
                 excelfieldcode = StringTable.GetString139() & excelfieldcode
-                index = listitem.IndexOf(fieldcode & excelfieldcode)
+                index = listitem.IndexOf(prefix & excelfieldcode)
                 If index < 0 Then
                     Return Nothing
                 End If
@@ -1138,17 +1127,17 @@ Namespace AlviRio
             Dim parenthFunctionEnd As String = StringTable.GetString141()
             Dim ret As New List(Of String)
             Do
-                index = listitem.IndexOf(fieldcode & excelfieldcode)
+                index = listitem.IndexOf(prefix & excelfieldcode)
                 If index < 0 Then
                     ret.Add(listitem)
                     Exit Do
                 End If
 
                 ret.Add(listitem.Substring(0, index))
-                ret.Add(fieldcode)
+                ret.Add(prefix)
                 ' Only the prefix length is skipped. The call name therefore stays at the start of
                 ' the body that is scanned and tagged below.
-                listitem = listitem.Substring(index + fieldcode.Count())
+                listitem = listitem.Substring(index + prefix.Length)
 
                 ' The end marker is the third argument, so index points at the end marker itself
                 ' and the body excludes it. The next steps skip exactly its length.
@@ -1160,7 +1149,7 @@ Namespace AlviRio
                     Exit Do
                 End If
                 Dim excelbits As String = listitem.Substring(0, index)
-                listitem = listitem.Substring(index + apostropheFunctionEnd.Count())
+                listitem = listitem.Substring(index + apostropheFunctionEnd.Length)
                 ret.Add(StringTable.GetString134() & excelbits)
                 ret.Add(apostropheFunctionEnd)
             Loop
@@ -1191,10 +1180,10 @@ Namespace AlviRio
                     Select Case prefix
                         Case StringTable.GetString135()
                             oTextField = ExcelCode_Class(chflag)
-                        Case New String("@"c, 1)
+                        Case "@"
                             Dim remainder As String = ""
                             oTextField = ExcelCode_GetObjectId(chflag, remainder)
-                        Case New String("$"c, 1)
+                        Case "$"
                             Exit For
                     End Select
                     Exit For
@@ -1205,24 +1194,24 @@ Namespace AlviRio
         End Function
 
         'RETURNS THE FIRST PARENTHESISINDEX
-        Private Shared Function ParenthesisIndex(ByVal thestring As String, ByVal sAndApostrophe As String, ByVal sParenth As String) As Integer
+        Private Shared Function ParenthesisIndex(ByVal thestring As String, ByVal opening As String, ByVal closing As String) As Integer
 
             Dim i As Integer
-            Dim Open As Integer = 0
+            Dim depth As Integer = 0
             Do
                 Try
                     ' Scans from depth zero. The second argument raises the depth and the third
                     ' lowers it. Every position is tested against both, so a position matching
                     ' both does both. The first index where the depth reaches -1 is returned. If
                     ' the markers were "(" and ")", "x(y))" would give 4, the second closer.
-                    If thestring.Substring(i, sAndApostrophe.Count()) = sAndApostrophe Then
-                        Open += 1
+                    If thestring.Substring(i, opening.Length) = opening Then
+                        depth += 1
                     End If
-                    If thestring.Substring(i, sParenth.Count()) = sParenth Then
-                        Open -= 1
+                    If thestring.Substring(i, closing.Length) = closing Then
+                        depth -= 1
                     End If
 
-                    If Open = -1 Then
+                    If depth = -1 Then
                         Return i
                     End If
 
@@ -1296,10 +1285,10 @@ Namespace AlviRio
             End If
 
             Try
-                ' mDrawingFilename goes in alongside the name; callers set it to the drawing's
+                ' mDrawingFolder goes in alongside the name; callers set it to the drawing's
                 ' folder before parsing starts. A failure inside ParseReference gives Nothing
                 ' rather than an exception.
-                Return DataStore.ParseReference(tableName, mDrawingFilename)
+                Return DataStore.ParseReference(tableName, mDrawingFolder)
             Catch
                 Return Nothing
             End Try
@@ -1358,21 +1347,21 @@ Namespace AlviRio
                 ' to it.
                 Dim ONum As Long = Val(startstring) 'returns just the number
                 'Get Cell Reference => Open Table
-                Dim id As New ObjectId(CType(Convert.ToInt64(ONum), IntPtr))
+                Dim id As New ObjectId(New IntPtr(ONum))
                 If id = ObjectId.Null Then
                     Throw New System.Exception("Object Id for field code " & ONum.ToString & StringTable.GetString140())
                 End If
 
                 ' The cell address is the text after the first "." up to GetString151. remainder
                 ' starts one character after the address.
-                Dim tableName As String = startstring.Split("."c)(1)
-                tableName = tableName.Substring(0, tableName.IndexOf(StringTable.GetString151()))
-                remainder = startstring.Substring(startstring.IndexOf(tableName) + tableName.Count() + 1)
+                Dim cellAddress As String = startstring.Split("."c)(1)
+                cellAddress = cellAddress.Substring(0, cellAddress.IndexOf(StringTable.GetString151()))
+                remainder = startstring.Substring(startstring.IndexOf(cellAddress) + cellAddress.Length + 1)
 
                 Dim tableCol As Integer
                 Dim tableRow As Integer
-                Dim sheet As String = ""
-                WorkbookCache.SplitCellAddress(tableName, tableCol, tableRow, sheet)
+                Dim columnLetters As String = ""
+                WorkbookCache.SplitCellAddress(cellAddress, tableCol, tableRow, columnLetters)
 
                 ' Opened through mTran, so that transaction must be open on the database that owns
                 ' the table.
@@ -1407,7 +1396,7 @@ Namespace AlviRio
 
                     ' Rebuilt in the form ParseReference accepts, with this field's cell address
                     ' after the "!". No base folder is passed here.
-                    Dim newConnectionString As String = "Provider=Excel;Data Source=" & oPath & ";Sheet=" & oSheet & "!" & tableName
+                    Dim newConnectionString As String = "Provider=Excel;Data Source=" & oPath & ";Sheet=" & oSheet & "!" & cellAddress
 
                     Return DataStore.ParseReference(newConnectionString, Nothing)
 

@@ -2,7 +2,7 @@ Imports System.CodeDom.Compiler
 Imports System.Reflection
 Imports AlviRio
 
-''' <summary>Job 2: after Patch, a shared DLL that is only in one of ExtraFolders loads by its name.</summary>
+''' <summary>After Patch, a shared DLL that is only in one of ExtraFolders loads by its name.</summary>
 Public Class SharedDllTests
     ''' <summary>Compiles an empty assembly of a new name into a new temp folder; returns the name.</summary>
     Private Shared Function CompileInNewFolder(ByRef folder As String) As String

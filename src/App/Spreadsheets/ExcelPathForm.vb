@@ -11,7 +11,7 @@ Friend Class ExcelPathForm
     ''' </summary>
     Public _link As LinkRecord
 
-    Private Sub FormAddBlocks_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ExcelPathForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         setdefault()
     End Sub
 
@@ -79,7 +79,7 @@ Friend Class ExcelPathForm
         My.Settings.Save()
     End Sub
 
-    Private Sub OpenExcelFile(sender As Object, e As EventArgs) Handles OpenFolderButton.Click
+    Private Sub cmdOpenFolder_Click(sender As Object, e As EventArgs) Handles OpenFolderButton.Click
         If PathBox.Text.Trim <> "" Then
             Try
                 ' A relative path is resolved against the link's folder, as the preview does.
@@ -158,7 +158,7 @@ Friend Class ExcelPathForm
             Try
                 Formula = rng.Formula
                 If Formula.StartsWith(StringTable.GetString74()) Then
-                    Formula = Formula.Substring(8 - 2)
+                    Formula = Formula.Substring(6)
                 End If
             Catch
 

@@ -80,10 +80,7 @@ Friend Class ExcelSourcePanel
     Private Sub DoTimer(sender As Object, e As EventArgs)
         'Make sure that UpdateDescriptionLabel runs on the form thread
         If InvokeRequired Then
-            Dim d As New MethodInvoker(Sub()
-                                           UpdateDescriptionLabel()
-                                       End Sub)
-            Invoke(d)
+            Invoke(New MethodInvoker(AddressOf UpdateDescriptionLabel))
         Else
             UpdateDescriptionLabel()
         End If

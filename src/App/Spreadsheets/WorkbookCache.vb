@@ -25,7 +25,7 @@ Namespace App.Spreadsheets
             End Set
         End Property
 
-        Public Function CreateUniqueFilePath(path As String) As Object
+        Public Function CreateUniqueFilePath(path As String) As String
             ' When path equals StringTable.GetString12, this returns a new temp file path instead
             ' of a numbered name in the directory.
             If path = StringTable.GetString12 Then Return System.IO.Path.GetTempFileName
@@ -81,9 +81,9 @@ Namespace App.Spreadsheets
 #End Region
 #Region "Worksheets"
         Public Function GetWorksheet(path As String, sheetName As String) As ExcelWorksheet
-            Dim WS As ExcelWorkbook = GetWorkbook(path)
-            If WS Is Nothing Then Return Nothing
-            Return WS.Worksheets(sheetName)
+            Dim WB As ExcelWorkbook = GetWorkbook(path)
+            If WB Is Nothing Then Return Nothing
+            Return WB.Worksheets(sheetName)
         End Function 'GetWorksheet
 #End Region
 #Region "Ranges"
@@ -267,7 +267,7 @@ Namespace App.Spreadsheets
 
             Else
                 Dim answer As Integer
-                Dim roman As Integer = ToColumnNumber(StringTable.GetString34)
+                Dim radix As Integer = ToColumnNumber(StringTable.GetString34)
                 Dim value As Integer = ToColumnNumber(StringTable.GetString35)
                 ' An empty string gives 0, and any invalid character makes the whole result 0.
                 ' Long strings can overflow Integer and throw.
@@ -276,7 +276,7 @@ Namespace App.Spreadsheets
                     If value = 0 Then
                         Return 0
                     End If
-                    answer = answer * roman + value
+                    answer = answer * radix + value
                 Next
                 Return answer
             End If
@@ -308,7 +308,7 @@ Namespace App.Spreadsheets
         End Sub 'SplitCellAddress
 #End Region
 
-        Protected Overridable Sub Dispose2(disposing As Boolean)
+        Protected Overridable Sub Dispose(disposing As Boolean)
             If Not Me.disposedValue Then
                 If disposing Then
                     ' Packages are disposed before their streams. Streams are closed before
@@ -333,7 +333,7 @@ Namespace App.Spreadsheets
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Dispose2(True)
+            Dispose(True)
         End Sub
     End Class
 End Namespace

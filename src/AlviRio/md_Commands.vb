@@ -378,13 +378,8 @@ Namespace AlviRio
                                         mListDocLocks.Add(myDocumentLock)
                                         idcolReloadXrefs.Add(xRefBtr.Id)
 
-                                    ElseIf myDocumentLock IsNot Nothing Then
-                                        XrefDrawing.Transaction.Dispose()
-                                        myDocumentLock.Dispose()
                                     Else
-                                        XrefDrawing.Transaction.Dispose()
-                                        db.CloseInput(True)
-                                        db.Dispose()
+                                        ReleaseXref(XrefDrawing, myDocumentLock)
                                     End If
 
                                 Next
@@ -433,13 +428,7 @@ Namespace AlviRio
                             Else
                                 ' Nothing is written: the xrefs kept open are released unchanged.
                                 For Counter As Integer = 0 To mListXrefDocumentInUse.Count - 1
-                                    mListXrefDocumentInUse(Counter).Transaction.Dispose()
-                                    If mListDocLocks(Counter) IsNot Nothing Then
-                                        mListDocLocks(Counter).Dispose()
-                                    Else
-                                        mListXrefDocumentInUse(Counter).Database.CloseInput(True)
-                                        mListXrefDocumentInUse(Counter).Database.Dispose()
-                                    End If
+                                    ReleaseXref(mListXrefDocumentInUse(Counter), mListDocLocks(Counter))
                                 Next
                             End If 'ApplyFieldUpdates(myListTextField)
 
@@ -459,6 +448,20 @@ Namespace AlviRio
                 acCurEd.Regen()
             End If
 
+        End Sub
+
+        ''' <summary>
+        ''' Releases an xref kept open and left unchanged: its transaction, then its document's lock
+        ''' or, for a database opened here, the database itself.
+        ''' </summary>
+        Private Shared Sub ReleaseXref(ByVal xref As AcadDrawing, ByVal lock As DocumentLock)
+            xref.Transaction.Dispose()
+            If lock IsNot Nothing Then
+                lock.Dispose()
+            Else
+                xref.Database.CloseInput(True)
+                xref.Database.Dispose()
+            End If
         End Sub
 
         '//////////////////////////////////////////////////////////////////////////////////////////////////////////////
@@ -1105,9 +1108,9 @@ Namespace AlviRio
 
         ''' <summary>
         ''' Splits listitem around each embedded spreadsheet call. The result repeats a pattern: the
-        ''' literal text before the call, the prefix (also handed back through prefix), the call
-        ''' body tagged with GetString134, then the end marker. The last item is whatever follows
-        ''' the final call. Returns Nothing when neither form of the call marker occurs, which
+        ''' literal text before the call, the prefix (also handed back through the ByRef argument),
+        ''' the call body tagged with GetString134, then the end marker. The last item is whatever
+        ''' follows the final call. Returns Nothing when neither form of the call marker occurs, which
         ''' callers read as no spreadsheet field.
         ''' </summary>
         Private Shared Function ExcelField(ByRef prefix As String, ByVal listitem As String) As List(Of String)

@@ -44,8 +44,8 @@ Namespace App.Spreadsheets
         End Property
 
         Public Function FullPath() As String
-            If BaseFolder = "" OrElse IO.Path.IsPathRooted(Workbook) Then Return Workbook
-            Return IO.Path.GetFullPath(IO.Path.Combine(BaseFolder, Workbook))
+            If BaseFolder = "" Then Return Workbook
+            Return AlviRio.FilePathTool.FixPath2Abs(Workbook, BaseFolder)
         End Function
 
         Public Function ExRangeRow() As Integer
